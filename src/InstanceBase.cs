@@ -379,7 +379,7 @@ namespace LanleRen {
             }
             // No OnServerStart is raised for the client. Connect notification comes from the
             // client's own OnConnect event.
-            TcpClientEx.Result objConnectResult = m_objTCPClientPort.Connect(m_objSetting.IPAddress, m_objSetting.m_iPortNo);
+            TcpClientEx.ConnectResult objConnectResult = m_objTCPClientPort.Connect(m_objSetting.IPAddress, m_objSetting.m_iPortNo);
             if (objConnectResult.m_bError) {
                 objResult.m_bError = true;
                 objResult.m_szError = "Failed To Connect To " + m_objSetting.IPAddress + " On Port " + m_objSetting.m_iPortNo.ToString();

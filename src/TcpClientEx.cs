@@ -145,6 +145,12 @@ namespace LanleRen
                             OnConnect(this, new TcpServerEx.TCPServerEventArgs(Thread.CurrentThread.ManagedThreadId, IPAddress, "Connected", false,
                                 null, m_objTCPClient.Client.Connected, PortNo));
                     }
+                    else
+                    {
+                        // The callback also completes for a refused connection.
+                        objConnectResult.m_bError = true;
+                        objConnectResult.m_szError = "Connection Refused";
+                    }
 
                 }
                 catch (Exception) { }
