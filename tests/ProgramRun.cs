@@ -98,11 +98,17 @@ namespace LanleRen.Tests
         /// Sends one packet, STX text EOT, and returns the text of the reply packet, or null when
         /// nothing whole comes back in time.
         /// </summary>
-        public static string Exchange(Stream objStream, string szText, char cEnd = (char)4)
+        public static string Exchange(Stream objStream, string szText)
         {
-            byte[] arrPacket = Encoding.UTF8.GetBytes("\u0002" + szText + "\u0004");
+            Send(objStream, szText, (char)4);
+            return ReadPacket(objStream, (char)4);
+        }
+
+        //-----------------------------------------------------------------------
+        public static void Send(Stream objStream, string szText, char cEnd)
+        {
+            byte[] arrPacket = Encoding.UTF8.GetBytes("\u0002" + szText + cEnd);
             objStream.Write(arrPacket, 0, arrPacket.Length);
-            return ReadPacket(objStream, cEnd);
         }
 
         //-----------------------------------------------------------------------
