@@ -16,37 +16,7 @@ namespace LanleRen.Tests
         private const char ETX = (char)3;
 
         //-----------------------------------------------------------------------
-        private sealed class FakePms : IDisposable
-        {
-            private readonly TcpListener m_objListener;
-            private TcpClient m_objLink;
-
-            public FakePms(int iPort)
-            {
-                m_objListener = new TcpListener(IPAddress.Loopback, iPort);
-                m_objListener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, true);
-                m_objListener.Start();
-            }
-
-            public NetworkStream WaitForLink()
-            {
-                Assert.True(ProgramRun.WaitFor(() => m_objListener.Pending()));
-                m_objLink = m_objListener.AcceptTcpClient();
-                return m_objLink.GetStream();
-            }
-
-            public void Dispose()
-            {
-                if (m_objLink != null)
-                {
-                    m_objLink.Close();
-                }
-                m_objListener.Stop();
-            }
-        }
-
-        //-----------------------------------------------------------------------
-        private static string SettingsXml(int iTerminalPort, int iPmsPort)
+        internal static string SettingsXml(int iTerminalPort, int iPmsPort)
         {
             return "<Settings><Instance><Type>POSLINK</Type><CommsType>2</CommsType><PortNo>" + iTerminalPort + "</PortNo></Instance>" +
                 "<Instance><Type>ORACLE</Type><CommsType>2</CommsType><PortNo>" + iPmsPort + "</PortNo><IPAddress>127.0.0.1</IPAddress>" +

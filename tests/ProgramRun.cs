@@ -1,6 +1,7 @@
 using System;
 using System.Diagnostics;
 using System.IO;
+using System.Net;
 using System.Net.Sockets;
 using System.Text;
 using System.Threading;
@@ -10,15 +11,17 @@ namespace LanleRen.Tests
 {
     /// <summary>
     /// Runs LanleRen.exe as the user would, from a fresh folder of its own, under mono with
-    /// MONO_IOMAP=all, on the display that the test command gives.
+    /// MONO_IOMAP=all, on the display that the test command gives. With the serial pair, COM1 in
+    /// that folder is one end of stubs/serial's pseudo-terminal pair and TERMINAL the other.
     /// </summary>
     public sealed class ProgramRun : IDisposable
     {
         public readonly string m_szFolder = Path.Combine(Path.GetTempPath(), "LanleRen" + Guid.NewGuid().ToString("N"));
         private readonly Process m_objProcess;
+        private readonly int m_iSerialPairID;
 
         //-----------------------------------------------------------------------
-        public ProgramRun(string szSettings, string szPreload = null)
+        public ProgramRun(string szSettings, bool bSerialPair = false)
         {
             Directory.CreateDirectory(m_szFolder);
             File.Copy(typeof(Form1).Assembly.Location, Path.Combine(m_szFolder, "LanleRen.exe"));
@@ -31,9 +34,18 @@ namespace LanleRen.Tests
             objStart.WorkingDirectory = m_szFolder;
             objStart.UseShellExecute = false;
             objStart.EnvironmentVariables["MONO_IOMAP"] = "all";
-            if (szPreload != null)
+            if (bSerialPair)
             {
-                objStart.EnvironmentVariables["LD_PRELOAD"] = szPreload;
+                string szPairScript = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/serial/pair.sh");
+                ProcessStartInfo objPair = new ProcessStartInfo("bash", "\"" + szPairScript + "\" \"" + m_szFolder + "\"");
+                objPair.UseShellExecute = false;
+                objPair.RedirectStandardOutput = true;
+                using (Process objPairProcess = Process.Start(objPair))
+                {
+                    m_iSerialPairID = int.Parse(objPairProcess.StandardOutput.ReadLine());
+                    objPairProcess.WaitForExit();
+                }
+                objStart.EnvironmentVariables["LD_PRELOAD"] = Path.Combine(m_szFolder, "modemlines.so");
             }
             m_objProcess = Process.Start(objStart);
         }
@@ -115,7 +127,10 @@ namespace LanleRen.Tests
         public static string ReadPacket(Stream objStream, char cEnd)
         {
             StringBuilder objReply = new StringBuilder();
-            objStream.ReadTimeout = 20000;
+            if (objStream.CanTimeout)
+            {
+                objStream.ReadTimeout = 20000;
+            }
             try
             {
                 int iByte;
@@ -138,6 +153,10 @@ namespace LanleRen.Tests
             {
                 m_objProcess.Kill();
                 m_objProcess.WaitForExit(5000);
+                if (m_iSerialPairID != 0)
+                {
+                    Process.GetProcessById(m_iSerialPairID).Kill();
+                }
             }
             catch (Exception) { }
             try
@@ -145,6 +164,39 @@ namespace LanleRen.Tests
                 Directory.Delete(m_szFolder, true);
             }
             catch (Exception) { }
+        }
+    }
+
+    //-----------------------------------------------------------------------
+    /// <summary>
+    /// The test in the PMS's place: a listener on a loopback port that takes the program's link.
+    /// </summary>
+    internal sealed class FakePms : IDisposable
+    {
+        private readonly TcpListener m_objListener;
+        private TcpClient m_objLink;
+
+        public FakePms(int iPort)
+        {
+            m_objListener = new TcpListener(IPAddress.Loopback, iPort);
+            m_objListener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, true);
+            m_objListener.Start();
+        }
+
+        public NetworkStream WaitForLink()
+        {
+            Assert.True(ProgramRun.WaitFor(() => m_objListener.Pending()));
+            m_objLink = m_objListener.AcceptTcpClient();
+            return m_objLink.GetStream();
+        }
+
+        public void Dispose()
+        {
+            if (m_objLink != null)
+            {
+                m_objLink.Close();
+            }
+            m_objListener.Stop();
         }
     }
 }
