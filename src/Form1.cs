@@ -17,7 +17,6 @@ namespace LanleRen
     {
         // Settings and logs are named by appending to this path.
         private readonly string m_szAppPath = Application.StartupPath + "\\";
-        private readonly Settings m_objSettings = new Settings();
         private readonly ArrayList m_arrInstances = new ArrayList();
         private readonly Hashtable m_arrInstanceSettings = new Hashtable();
         private readonly Hashtable m_arrLastExchange = Hashtable.Synchronized(new Hashtable());
@@ -54,10 +53,11 @@ namespace LanleRen
         //-----------------------------------------------------------------------
         private void Form1_Load(object sender, EventArgs e)
         {
+            Settings objSettings = new Settings();
             LogType.ClearOldLogFiles(m_szAppPath);
-            m_objSettings.LoadSettings(m_szAppPath);
+            objSettings.LoadSettings(m_szAppPath);
 
-            foreach (Settings.InstanceSetting objSetting in m_objSettings.Instances)
+            foreach (Settings.InstanceSetting objSetting in objSettings.Instances)
             {
                 InstanceBase objInstance;
                 if (objSetting.InstanceType == "POSLINK")

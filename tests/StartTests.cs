@@ -23,6 +23,7 @@ namespace LanleRen.Tests
                 {
                     Assert.True(ProgramRun.WaitFor(() => objRun.LogText.Contains("POSLINK 1001: Connected 127.0.0.1")), objRun.LogText);
                 }
+                Assert.True(ProgramRun.WaitFor(() => objRun.LogText.Contains("ORACLE 5009: TCP/IP Port 5009 - Failed To Connect To 127.0.0.1 On Port 5009")), objRun.LogText);
                 Assert.Contains("POSLINK 1: Serial Port 1 - Failed To Open Serial Port 1", objRun.LogText);
             }
         }
