@@ -153,6 +153,10 @@ namespace LanleRen.Tests
             {
                 m_objProcess.Kill();
                 m_objProcess.WaitForExit(5000);
+            }
+            catch (Exception) { }
+            try
+            {
                 if (m_iSerialPairID != 0)
                 {
                     Process.GetProcessById(m_iSerialPairID).Kill();
