@@ -72,6 +72,7 @@ namespace LanleRen
             // Each call starts another reader thread; two threads reading one port would split
             // bytes between their packet buffers.
             m_objRecieveThread = new Thread(ReadDataProc);
+            m_objRecieveThread.IsBackground = true;
             m_objRecieveThread.Start();
         }
 
@@ -218,7 +219,7 @@ namespace LanleRen
                 LogType.Log(m_szAppPath, LogType.eLogType.eLanleRen, "SerialPort Close: " + m_szFromProc + " ID: " + m_lConstructorThreadID);
             }
             // Cleared before the base close so the reader loop sees the flag once its pending Read
-            // fails.
+            // fails, or under Mono once another byte arrives; the reader thread is a background one.
             m_bOpen = false;
             base.Close();
         }

@@ -3,6 +3,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
+using System.Runtime.InteropServices;
 using System.Text;
 using System.Threading;
 using Xunit;
@@ -17,7 +18,7 @@ namespace LanleRen.Tests
     public sealed class ProgramRun : IDisposable
     {
         public readonly string m_szFolder = Path.Combine(Path.GetTempPath(), "LanleRen" + Guid.NewGuid().ToString("N"));
-        private readonly Process m_objProcess;
+        public readonly Process m_objProcess;
         private readonly int m_iSerialPairID;
 
         //-----------------------------------------------------------------------
@@ -144,6 +145,66 @@ namespace LanleRen.Tests
             {
                 return null;
             }
+        }
+
+        //-----------------------------------------------------------------------
+        [StructLayout(LayoutKind.Sequential, Size = 192)]
+        private struct XClientMessageEvent
+        {
+            public int type;
+            public IntPtr serial;
+            public int send_event;
+            public IntPtr display;
+            public IntPtr window;
+            public IntPtr message_type;
+            public int format;
+            public IntPtr data0;
+        }
+
+        [DllImport("libX11.so.6")] private static extern IntPtr XOpenDisplay(IntPtr pDisplayName);
+        [DllImport("libX11.so.6")] private static extern IntPtr XDefaultRootWindow(IntPtr pDisplay);
+        [DllImport("libX11.so.6")] private static extern int XQueryTree(IntPtr pDisplay, IntPtr pWindow, out IntPtr pRoot, out IntPtr pParent, out IntPtr pChildren, out int iChildren);
+        [DllImport("libX11.so.6")] private static extern int XFetchName(IntPtr pDisplay, IntPtr pWindow, out IntPtr pName);
+        [DllImport("libX11.so.6")] private static extern IntPtr XInternAtom(IntPtr pDisplay, string szName, bool bOnlyIfExists);
+        [DllImport("libX11.so.6")] private static extern int XSendEvent(IntPtr pDisplay, IntPtr pWindow, bool bPropagate, IntPtr pEventMask, ref XClientMessageEvent objEvent);
+        [DllImport("libX11.so.6")] private static extern int XFlush(IntPtr pDisplay);
+        [DllImport("libX11.so.6")] private static extern int XFree(IntPtr pData);
+        [DllImport("libX11.so.6")] private static extern int XCloseDisplay(IntPtr pDisplay);
+
+        /// <summary>
+        /// Asks the top-level window of that name to close, as a window manager's close button
+        /// does: a WM_PROTOCOLS client message holding WM_DELETE_WINDOW. False when no such window.
+        /// </summary>
+        public static bool CloseWindow(string szTitle)
+        {
+            IntPtr pDisplay = XOpenDisplay(IntPtr.Zero);
+            IntPtr pRoot, pParent, pChildren, pName;
+            int iChildren;
+            IntPtr pWindow = IntPtr.Zero;
+            XQueryTree(pDisplay, XDefaultRootWindow(pDisplay), out pRoot, out pParent, out pChildren, out iChildren);
+            for (int i = 0; i < iChildren && pWindow == IntPtr.Zero; i++)
+            {
+                IntPtr pChild = Marshal.ReadIntPtr(pChildren, i * IntPtr.Size);
+                if (XFetchName(pDisplay, pChild, out pName) != 0 && pName != IntPtr.Zero)
+                {
+                    pWindow = Marshal.PtrToStringAnsi(pName) == szTitle ? pChild : IntPtr.Zero;
+                    XFree(pName);
+                }
+            }
+            XFree(pChildren);
+            if (pWindow != IntPtr.Zero)
+            {
+                XClientMessageEvent objEvent = new XClientMessageEvent();
+                objEvent.type = 33; // ClientMessage
+                objEvent.window = pWindow;
+                objEvent.message_type = XInternAtom(pDisplay, "WM_PROTOCOLS", false);
+                objEvent.format = 32;
+                objEvent.data0 = XInternAtom(pDisplay, "WM_DELETE_WINDOW", false);
+                XSendEvent(pDisplay, pWindow, false, IntPtr.Zero, ref objEvent);
+                XFlush(pDisplay);
+            }
+            XCloseDisplay(pDisplay);
+            return pWindow != IntPtr.Zero;
         }
 
         //-----------------------------------------------------------------------

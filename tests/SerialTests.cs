@@ -7,16 +7,16 @@ namespace LanleRen.Tests
 {
     public class SerialTests
     {
+        private const string m_szSettings = "<Settings><Instance><Type>POSLINK</Type><CommsType>1</CommsType><PortNo>1</PortNo><PortBaud>9600</PortBaud>" +
+            "<Parity>0</Parity><StopBits>1</StopBits><DataBits>8</DataBits><DTREnable>true</DTREnable><RTSEnable>true</RTSEnable></Instance>" +
+            "<Instance><Type>ORACLE</Type><CommsType>2</CommsType><PortNo>47115</PortNo><IPAddress>127.0.0.1</IPAddress><SiteID>0001</SiteID></Instance></Settings>";
+
         //-----------------------------------------------------------------------
         [Fact]
         public async Task SerialTerminalGetsTheRoomDataResponse()
         {
-            string szSettings = "<Settings><Instance><Type>POSLINK</Type><CommsType>1</CommsType><PortNo>1</PortNo><PortBaud>9600</PortBaud>" +
-                "<Parity>0</Parity><StopBits>1</StopBits><DataBits>8</DataBits><DTREnable>true</DTREnable><RTSEnable>true</RTSEnable></Instance>" +
-                "<Instance><Type>ORACLE</Type><CommsType>2</CommsType><PortNo>47115</PortNo><IPAddress>127.0.0.1</IPAddress><SiteID>0001</SiteID></Instance></Settings>";
-
             using (FakePms objPms = new FakePms(47115))
-            using (ProgramRun objRun = new ProgramRun(szSettings, true))
+            using (ProgramRun objRun = new ProgramRun(m_szSettings, true))
             {
                 NetworkStream objPmsLink = objPms.WaitForLink();
                 Assert.True(ProgramRun.WaitFor(() => objRun.LogText.Contains("POSLINK 1: Started On Port 1")), objRun.LogText);
@@ -31,6 +31,23 @@ namespace LanleRen.Tests
                     Assert.Same(objReply, await Task.WhenAny(objReply, Task.Delay(20000)));
                     Assert.Equal("<RoomDataResponse><PostList><PostListItem RoomNumber=\"101\"/></PostList><Guid>s1</Guid><Command>PostInquiry</Command></RoomDataResponse>", await objReply);
                 }
+            }
+        }
+
+        //-----------------------------------------------------------------------
+        [Fact]
+        public void ClosingTheWindowEndsTheProgramWhileTheSerialLinkIsOpen()
+        {
+            using (FakePms objPms = new FakePms(47115))
+            using (ProgramRun objRun = new ProgramRun(m_szSettings, true))
+            {
+                NetworkStream objPmsLink = objPms.WaitForLink();
+                Assert.True(ProgramRun.WaitFor(() => objRun.LogText.Contains("POSLINK 1: Started On Port 1")), objRun.LogText);
+                Assert.True(ProgramRun.WaitFor(() => ProgramRun.CloseWindow("LanleRen")));
+
+                Assert.True(objRun.m_objProcess.WaitForExit(10000), objRun.LogText);
+                objPmsLink.ReadTimeout = 5000;
+                Assert.Equal(0, objPmsLink.Read(new byte[1], 0, 1));
             }
         }
     }
