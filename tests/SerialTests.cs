@@ -5,6 +5,13 @@ using Xunit;
 
 namespace LanleRen.Tests
 {
+    /// <summary>
+    /// CloseWindow finds the program's window by its title, so no other run's window may stand beside it.
+    /// </summary>
+    [CollectionDefinition("Alone", DisableParallelization = true)]
+    public class AloneCollection { }
+
+    [Collection("Alone")]
     public class SerialTests
     {
         private const string m_szSettings = "<Settings><Instance><Type>POSLINK</Type><CommsType>1</CommsType><PortNo>1</PortNo><PortBaud>9600</PortBaud>" +
