@@ -69,6 +69,7 @@ Public Class Encryption
         Dim cs As Security.Cryptography.CryptoStream = New Security.Cryptography.CryptoStream(fsIn, dec, Security.Cryptography.CryptoStreamMode.Read)
         fsIn.Position = 0
         Read = cs.Read(Buffer, 0, Buffer.Length)
+        lastBpsCalc = Now.Ticks
         Do While Read > 0
             fsOut.Write(Buffer, 0, Read)
             ticksDiff = Now.Ticks - lastBpsCalc

@@ -148,6 +148,10 @@ Public Class TCPClientEx
                     End If
                 End If
             End If
+        Else
+            ' A closed client has no socket to connect with.
+            objResult.m_bError = True
+            objResult.m_szError = "Client Closed"
         End If
 
         If Not m_objWaitHandle Is Nothing Then
@@ -174,6 +178,10 @@ Public Class TCPClientEx
                              RaiseEvent OnConnect(Me, New TcpServerEx.TCPServerEventArgs(Thread.CurrentThread.ManagedThreadId, _
                                             Me.IPAddress, "Connected", False, Nothing, m_objTCPClient.Client.Connected, Me.PortNo))
 
+                        Else
+                            ' The callback also completes for a refused connection.
+                            objResult.m_bError = True
+                            objResult.m_szError = "Connection Refused"
                         End If
                     Catch ex As Exception
 
