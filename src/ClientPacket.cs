@@ -10,6 +10,7 @@ namespace LanleRen
         private bool m_bPacketComplete = false;
         private byte m_iEndMarker;
         private byte m_iStartMarker;
+        private int m_lEndMarkerPosition = -1;
         public bool m_bConnected = true;
 
         public ClientPacket(byte iEndMarker, byte iStartMarker)
@@ -88,6 +89,7 @@ namespace LanleRen
 
                     if (lEndMarkerPosition != -1)
                     {
+                        m_lEndMarkerPosition = lEndMarkerPosition;
                         int lLength = lEndMarkerPosition - lStartMarkerPosition;
                         m_szData = System.Text.Encoding.Default.GetString(m_arrBytes, lStartMarkerPosition, lLength);
                     }
@@ -103,11 +105,24 @@ namespace LanleRen
             }
         }
 
+        /// <summary>
+        /// Starts the next packet with the bytes that came after the end marker, so a read that
+        /// held the end of one packet and the start of the next loses nothing.
+        /// </summary>
         public void Reset()
         {
+            byte[] arrRest = null;
+            if (m_bPacketComplete && m_lEndMarkerPosition < m_arrBytes.Length - 1)
+            {
+                arrRest = new byte[m_arrBytes.Length - m_lEndMarkerPosition - 1];
+                Array.Copy(m_arrBytes, m_lEndMarkerPosition + 1, arrRest, 0, arrRest.Length);
+            }
             m_bPacketComplete = false;
+            m_lEndMarkerPosition = -1;
             m_arrBytes = null;
             m_szData = string.Empty;
+            if (arrRest != null)
+                AddData(arrRest, arrRest.Length);
         }
 
         private void AddToArray(byte[] arrToAdd, ref byte[] arrMain, long lBytesToAdd)

@@ -273,8 +273,11 @@ namespace LanleRen {
         public Result OpenSerialPort() {
             Result objResult = new Result();
 
-            // Each call creates a new port. The setter unhooks any previous port, but does not
-            // close or dispose it.
+            // Each call creates a new port. The setter unhooks any previous port; one still open is
+            // closed first, so it gives up its handle.
+            if (SerialPortOpen) {
+                m_objSerialPort.Close();
+            }
             m_objSerialPort = new SerialPortEx("OpenSerialPort", m_szAppPath);
 
             // Each property is set on its own, so a rejected value keeps the port default and does

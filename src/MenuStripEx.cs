@@ -39,7 +39,7 @@ namespace LanleRen
                 args.MenuItemPos = iMenuItemPos;
                 args.MenuItemText = szMenuItemText;
 
-                MenuStripItemClicked(this, args);
+                MenuStripItemClicked?.Invoke(this, args);
             }
         }
 

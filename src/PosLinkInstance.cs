@@ -163,17 +163,16 @@ namespace LanleRen
             // stop the server
             if (m_objThread != null)
             {
-                // Waits only while the thread is in the Running state. A thread caught in
-                // Thread.Sleep reports WaitSleepJoin, so this can return before the loop has
-                // exited.
-                while (m_objThread.ThreadState == ThreadState.Running)
+                // Waits until the loop has exited, so it cannot reopen the link after the
+                // Disconnect below. A later Init then starts a new thread.
+                while (m_objThread.IsAlive)
                 {
                     Thread.Sleep(100);
                 }
+                m_objThread = null;
             }
 
-            // Closes the link after the watchdog is told to stop, so the loop is less likely to
-            // reopen it.
+            // Closes the link once the watchdog has stopped.
             Disconnect();
 
             base.CloseInstance();
@@ -447,7 +446,7 @@ namespace LanleRen
                     // element first.
                     if (objCommand.m_szXMLField != null && objCommand.m_szXMLField.Length > 0)
                     {
-                        szXMLString.Append("<" + objCommand.m_szXMLField + ">" + objCommand.m_szData + "</" + objCommand.m_szXMLField + ">");
+                        szXMLString.Append("<" + objCommand.m_szXMLField + ">" + System.Security.SecurityElement.Escape(objCommand.m_szData) + "</" + objCommand.m_szXMLField + ">");
                     }
 
                     if (objCommand.m_szXMLRawData != null && objCommand.m_szXMLRawData.Length > 0)
@@ -515,9 +514,9 @@ namespace LanleRen
                             {
                                 foreach (System.Xml.XmlNode objChildNode in objXMLNode.ChildNodes)
                                 {
-                                    // ToLower uses the current culture. The case labels below are
-                                    // all lower-case ASCII.
-                                    switch (objChildNode.Name.ToLower())
+                                    // The case labels below are all lower-case ASCII, so the
+                                    // invariant culture lowers the tag names.
+                                    switch (objChildNode.Name.ToLowerInvariant())
                                     {
                                         case "seatingarea":
                                             this.SeatingArea = Utilities.StringToLong(objChildNode.InnerText);

@@ -37,9 +37,9 @@ namespace LanleRen
         }
 
         /// <summary>
-        /// Appends name="escaped value" plus a trailing space. The attribute name is not escaped. A
-        /// double quote in the value is not turned into &amp;quot;, because InnerXml escapes for
-        /// element text, not attribute text.
+        /// Appends name="escaped value" plus a trailing space. The attribute name is not escaped.
+        /// InnerXml escapes for element text, so a double quote in the value is turned into
+        /// &amp;quot; here.
         /// </summary>
         public void AddXMLString(string szField, string szVal)
         {
@@ -49,7 +49,7 @@ namespace LanleRen
 
             // escape strings for xml
             el.InnerText = szVal;
-            szTagValue += el.InnerXml;
+            szTagValue += el.InnerXml.Replace("\"", "&quot;");
             szTagValue += "\"";
 
             _szData += szTagValue + " ";

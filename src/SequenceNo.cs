@@ -29,11 +29,11 @@ namespace LanleRen
                     StreamReader objStreamReader = Utilities.OpenFileStreamReader(szFilename);
                     if (objStreamReader != null)
                     {
-                        string szData = objStreamReader.ReadLine();
+                        string szData = objStreamReader.ReadLine() ?? string.Empty;
                         if (szData != null)
                         {
                             iNextNo = Utilities.StringToInt(szData);
-                            // Zero, a negative number or unparseable text restarts at 1.
+                            // Zero, a negative number, bad text or an empty file restarts at 1.
                             if (iNextNo < 1)
                             {
                                 iNextNo = 1;
@@ -49,8 +49,8 @@ namespace LanleRen
                     iNextNo = 1;
                 }
 
-                // An existing but empty file leaves iNextNo at 0, so nothing is written and 0 is
-                // returned.
+                // An existing file that cannot be opened leaves iNextNo at 0, so nothing is written
+                // and 0 is returned.
                 if (iNextNo > 0)
                 {
                     StreamWriter objStreamWriter = Utilities.OpenStreamWriter(ref szFilename, false, false);

@@ -120,6 +120,12 @@ namespace LanleRen
                     }
                 }
             }
+            else
+            {
+                // A closed client has no socket to connect with.
+                objConnectResult.m_bError = true;
+                objConnectResult.m_szError = "Client Closed";
+            }
 
             if (m_objWaitHandle != null)
             {

@@ -155,8 +155,11 @@ namespace LanleRen
             m_szAppPath = szAppPath;
 
 
-            if (m_Listener == null)
+            // A start on another port needs a listener of its own; the old one is stopped first.
+            if (m_Listener == null || ((IPEndPoint)m_Listener.LocalEndpoint).Port != m_iPort)
             {
+                if (m_Listener != null)
+                    StopServer();
                 m_Listener = new TcpListener(IPAddress.Any, m_iPort);
             }
 
@@ -249,8 +252,15 @@ namespace LanleRen
                         TcpClientEx objNewClient = new TcpClientEx(objClient);
 
                         TCPServerEventArgs lArgs = new TCPServerEventArgs(Thread.CurrentThread.ManagedThreadId, objNewClient.IPAddress, "Connected", false, null, false, m_iPort);
-                        if (OnConnect != null)
-                            OnConnect(this, lArgs);
+                        // A handler's fault must not end this thread, or no other client is accepted.
+                        try
+                        {
+                            if (OnConnect != null)
+                                OnConnect(this, lArgs);
+                        }
+                        catch (Exception)
+                        {
+                        }
 
                         objNewClient.OnSendData += Client_OnSendData;
                         objNewClient.OnRecieveData += Client_OnRecieveData;

@@ -50,6 +50,7 @@ namespace LanleRen
         }
 
         private Thread m_objDoWorkThread;
+        private ClientPacket m_objClientPacket;
 
         private int m_lThreadID;
 
@@ -236,7 +237,11 @@ namespace LanleRen
 
         private ClientPacket GetClientPacket(int iTimeOutSecs, byte iEndMarker, byte iStartMarker)
         {
-            var objPacket = new ClientPacket(iEndMarker, iStartMarker);
+            // One packet object per session: Reset starts the next packet with any bytes that
+            // were read past the end of the last one.
+            if (m_objClientPacket == null)
+                m_objClientPacket = new ClientPacket(iEndMarker, iStartMarker);
+            var objPacket = m_objClientPacket;
 
             int iAvail = 0;
             var objTimer = new WaitTimer(0);
@@ -244,6 +249,9 @@ namespace LanleRen
             byte[] arrBytes = new byte[1025];
 
             objPacket.DataString = string.Empty;
+            objPacket.Reset();
+            if (objPacket.PacketComplete)
+                return objPacket;
             LogType.Log(m_szAppPath, LogType.eLogType.eLanleRen, "In GetClientPacket IP: " + ClientIP + " Port: " + PortNo.ToString());
 
 

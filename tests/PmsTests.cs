@@ -60,7 +60,7 @@ namespace LanleRen.Tests
                 using (TcpClient objTerminal = ProgramRun.ConnectTerminal(47102))
                 {
                     ProgramRun.Send(objTerminal.GetStream(), "ENQ|<RoomData><Command>PostRequest</Command><Guid>g2</Guid><SiteID>0001</SiteID>" +
-                        "<RoomNumber>101</RoomNumber><SeatingArea>3</SeatingArea><RevenueCenter>9</RevenueCenter><ServingTime>8</ServingTime>" +
+                        "<RoomNumber>101</RoomNumber><LastName>Smith \"Jr\"</LastName><SeatingArea>3</SeatingArea><RevenueCenter>9</RevenueCenter><ServingTime>8</ServingTime>" +
                         "<TotalAmount>25.5</TotalAmount><MaxSubtotal>2</MaxSubtotal><Subtotal1>20</Subtotal1><Subtotal2>5.5</Subtotal2><Subtotal3>1</Subtotal3></RoomData>", EOT);
 
                     XmlDocument objRecord = new XmlDocument();
@@ -68,6 +68,7 @@ namespace LanleRen.Tests
                     XmlElement objPosting = objRecord.DocumentElement;
                     Assert.Equal("PostRequest", objPosting.Name);
                     Assert.Equal("101", objPosting.GetAttribute("RoomNumber"));
+                    Assert.Equal("Smith \"Jr\"", objPosting.GetAttribute("LastName"));
                     Assert.Equal("25.5", objPosting.GetAttribute("TotalAmount"));
                     Assert.Equal("20", objPosting.GetAttribute("Subtotal1"));
                     Assert.Equal("5.5", objPosting.GetAttribute("Subtotal2"));
@@ -97,6 +98,11 @@ namespace LanleRen.Tests
                     ProgramRun.Exchange(objStream, "ENQ|<RoomData><Command>PostInquiry</Command><Guid>g2</Guid><SiteID>0002</SiteID></RoomData>"));
                 Assert.Equal("<RoomDataResponse><Error>Command Not Supported: Refund</Error><Guid>g3</Guid><Command>Refund</Command></RoomDataResponse>",
                     ProgramRun.Exchange(objStream, "ENQ|<RoomData><Command>Refund</Command><Guid>g3</Guid><SiteID>0001</SiteID></RoomData>"));
+
+                // Two requests in one write are both answered.
+                ProgramRun.Send(objStream, "ENQ|<RoomData><Guid>g5</Guid><SiteID>0002</SiteID></RoomData>\u0004\u0002ENQ|<RoomData><Guid>g6</Guid><SiteID>0002</SiteID></RoomData>", EOT);
+                Assert.Contains("<Guid>g5</Guid>", ProgramRun.ReadPacket(objStream, EOT));
+                Assert.Contains("<Guid>g6</Guid>", ProgramRun.ReadPacket(objStream, EOT));
 
                 // No PMS listens on 47114.
                 string szReply = ProgramRun.Exchange(objStream, "ENQ|<RoomData><Command>PostInquiry</Command><Guid>g4</Guid><SiteID>0001</SiteID></RoomData>");

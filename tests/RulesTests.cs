@@ -1,6 +1,8 @@
 using System;
 using System.IO;
+using System.Net.Sockets;
 using System.Text;
+using System.Threading;
 using Xunit;
 
 namespace LanleRen.Tests
@@ -158,14 +160,14 @@ namespace LanleRen.Tests
         }
 
         [Fact]
-        public void BadContentRestartsAndEmptyFileGivesZero()
+        public void BadContentOrEmptyFileRestartsAtOne()
         {
             File.WriteAllText(m_szFolder + "NextNo.txt", "abc");
             Assert.Equal(1, SequenceNo.NextNo(m_szFolder));
 
             File.WriteAllText(m_szFolder + "NextNo.txt", string.Empty);
-            Assert.Equal(0, SequenceNo.NextNo(m_szFolder));
-            Assert.Equal(string.Empty, File.ReadAllText(m_szFolder + "NextNo.txt"));
+            Assert.Equal(1, SequenceNo.NextNo(m_szFolder));
+            Assert.Equal(2, SequenceNo.NextNo(m_szFolder));
         }
     }
 
@@ -206,6 +208,58 @@ namespace LanleRen.Tests
             Assert.False(File.Exists(szLogs + "20990101LanleRen.Log"));
             Assert.True(File.Exists(szLogs + "20000101LanleRen.Log"));
             Assert.True(File.Exists(szLogs + "Other.txt"));
+        }
+    }
+
+    //-----------------------------------------------------------------------
+    public class TcpLinkTests
+    {
+        [Fact]
+        public void ServerStartedAgainListensOnTheNewPort()
+        {
+            TcpServerEx objServer = new TcpServerEx();
+            Assert.True(objServer.StartServer(47121, string.Empty, 4, 2));
+            objServer.StopServer();
+            Assert.True(objServer.StartServer(47122, string.Empty, 4, 2));
+            try
+            {
+                using (TcpClient objClient = new TcpClient("127.0.0.1", 47122))
+                {
+                }
+            }
+            finally
+            {
+                objServer.StopServer();
+            }
+        }
+
+        [Fact]
+        public void ServerGoesOnAcceptingAfterAConnectHandlerFails()
+        {
+            TcpServerEx objServer = new TcpServerEx();
+            int iConnects = 0;
+            objServer.OnConnect += (objSender, e) => { if (Interlocked.Increment(ref iConnects) == 1) throw new InvalidOperationException(); };
+            Assert.True(objServer.StartServer(47123, string.Empty, 4, 2));
+            try
+            {
+                using (TcpClient objFirst = new TcpClient("127.0.0.1", 47123))
+                using (TcpClient objSecond = new TcpClient("127.0.0.1", 47123))
+                {
+                    Assert.True(ProgramRun.WaitFor(() => iConnects == 2, 5));
+                }
+            }
+            finally
+            {
+                objServer.StopServer();
+            }
+        }
+
+        [Fact]
+        public void ClosedClientFailsToConnect()
+        {
+            TcpClientEx objClient = new TcpClientEx();
+            objClient.Close();
+            Assert.True(objClient.Connect("127.0.0.1", 47124).m_bError);
         }
     }
 
