@@ -23,23 +23,23 @@ namespace LanleRen
         {
             get
             {
-                string STuff = String.Empty;
+                string szCurrentData = String.Empty;
                 if (m_arrBytes != null)
                 {
                     if (m_arrBytes.Length != 0)
                     {
                         try
                         {
-                            STuff = System.Text.Encoding.Default.GetString(m_arrBytes, 0, m_arrBytes.Length);
+                            szCurrentData = System.Text.Encoding.Default.GetString(m_arrBytes, 0, m_arrBytes.Length);
                         }
                         catch
                         {
-                            STuff = String.Empty;
+                            szCurrentData = String.Empty;
                         }
                     }
                 }
 
-                return STuff;
+                return szCurrentData;
             }
         }
         public string DataString
@@ -127,18 +127,18 @@ namespace LanleRen
 
         private void AddToArray(byte[] arrToAdd, ref byte[] arrMain, long lBytesToAdd)
         {
-            long l_Size = 0;
+            long lSize = 0;
 
             if (arrMain != null)
             {
-                l_Size = arrMain.Length;
-                System.Array.Resize(ref arrMain, (int)(l_Size + lBytesToAdd - 1 + 1));
+                lSize = arrMain.Length;
+                System.Array.Resize(ref arrMain, (int)(lSize + lBytesToAdd - 1 + 1));
             }
             else
             {
                 arrMain = new byte[((int)(lBytesToAdd - 1 + 1))];
             }
-            System.Array.Copy(arrToAdd, 0, arrMain, l_Size, lBytesToAdd);
+            System.Array.Copy(arrToAdd, 0, arrMain, lSize, lBytesToAdd);
         }
     }
 }

@@ -45,8 +45,8 @@ namespace LanleRen {
             Utilities.CreateFolder(szAppPath + "LogFiles");
             InitLogFiles();
 
-            foreach (DictionaryEntry p in m_arrLogFiles) {
-                LogFileType objFileType = (LogFileType)p.Value;
+            foreach (DictionaryEntry objPair in m_arrLogFiles) {
+                LogFileType objFileType = (LogFileType)objPair.Value;
                 string szMask = "*" + objFileType.FileName + ".Log";
                 Utilities.DeleteFilesFromFolder(szAppPath + "LogFiles\\", szMask, 40);
             }

@@ -109,8 +109,8 @@ namespace LanleRen
                     case Settings.eCommsType.eSerial:
                         if (!this.SerialPortOpen)
                         {
-                            Result objResult2 = OpenSerialPort();
-                            if (objResult2.m_bError)
+                            Result objResult = OpenSerialPort();
+                            if (objResult.m_bError)
                             {
                                 Disconnect();
                             }
@@ -119,8 +119,8 @@ namespace LanleRen
                     case Settings.eCommsType.eTCPIP:
                         if (!TcpServerRunning)
                         {
-                            Result objResult2 = OpenTCPServer();
-                            if (objResult2.m_bError)
+                            Result objResult = OpenTCPServer();
+                            if (objResult.m_bError)
                             {
                                 Disconnect();
                             }
@@ -415,10 +415,10 @@ namespace LanleRen
             /// The raw fragment is appended verbatim inside the response, so it must be well-formed
             /// XML on its own.
             /// </summary>
-            public void AddElementCommand(string szdata)
+            public void AddElementCommand(string szData)
             {
 
-                CommandItem objCommand = new CommandItem(szdata);
+                CommandItem objCommand = new CommandItem(szData);
                 this.Commands.Add(objCommand);
 
             }
@@ -436,8 +436,8 @@ namespace LanleRen
                 this.AddCommand(m_szCommand, "Command");
                 
 
-                StringBuilder szXMLString = new StringBuilder("");
-                szXMLString.Append("<RoomDataResponse>");
+                StringBuilder objXMLString = new StringBuilder("");
+                objXMLString.Append("<RoomDataResponse>");
                 foreach (CommandItem objCommand in this.Commands)
                 {
 
@@ -446,22 +446,22 @@ namespace LanleRen
                     // element first.
                     if (objCommand.m_szXMLField != null && objCommand.m_szXMLField.Length > 0)
                     {
-                        szXMLString.Append("<" + objCommand.m_szXMLField + ">" + System.Security.SecurityElement.Escape(objCommand.m_szData) + "</" + objCommand.m_szXMLField + ">");
+                        objXMLString.Append("<" + objCommand.m_szXMLField + ">" + System.Security.SecurityElement.Escape(objCommand.m_szData) + "</" + objCommand.m_szXMLField + ">");
                     }
 
                     if (objCommand.m_szXMLRawData != null && objCommand.m_szXMLRawData.Length > 0)
                     {
-                        szXMLString.Append(objCommand.m_szXMLRawData);
+                        objXMLString.Append(objCommand.m_szXMLRawData);
                     }
 
                 }
 
-                szXMLString.Append("</RoomDataResponse>");
+                objXMLString.Append("</RoomDataResponse>");
 
 
 
                 // Framed as STX, then the XML, then EOT.
-                return (char)PosLinkMessage.ASCII.STX + szXMLString.ToString() + (char)PosLinkMessage.ASCII.EOT;
+                return (char)PosLinkMessage.ASCII.STX + objXMLString.ToString() + (char)PosLinkMessage.ASCII.EOT;
   
             }
 

@@ -174,13 +174,13 @@ namespace LanleRen
         /// </summary>
         public bool SendReply(string szData)
         {
-            byte[] arr_byteToSave = new byte[] {};
+            byte[] arrBytesToSend = new byte[] {};
 
-            arr_byteToSave = ConvertStringToByteArray(szData);
+            arrBytesToSend = ConvertStringToByteArray(szData);
 
             try
             {
-                Write(arr_byteToSave, 0, arr_byteToSave.Length);
+                Write(arrBytesToSend, 0, arrBytesToSend.Length);
                 return true;
             }
             catch (Exception)
@@ -272,8 +272,8 @@ namespace LanleRen
             cGetPacketResult objResult = new cGetPacketResult(iStartMarker, iEndMarker);
 
             int lBytesAvailable = 0;
-            WaitTimer Timer = new WaitTimer(0);
-            long lCreditSoFar = 0;
+            WaitTimer objTimer = new WaitTimer(0);
+            long lTotalBytesRead = 0;
 
             byte[] arrBytes = new byte[1024 + 1];
             objResult.m_szData = string.Empty;
@@ -288,14 +288,14 @@ namespace LanleRen
                 }
                 // The timeout restarts on every pass, so it limits the gap between bytes, not the
                 // total time to receive a packet.
-                Timer.TimeOutSeconds = iTimeOutSecs;
+                objTimer.TimeOutSeconds = iTimeOutSecs;
                 arrBytes.Initialize();
                 lBytesAvailable = -1;
                 // Short read timeout so Receive returns quickly with what is buffered instead of
                 // blocking.
                 ReadTimeout = 10;
 
-                while (lBytesAvailable < 1 && !Timer.TimerNowDue)
+                while (lBytesAvailable < 1 && !objTimer.TimerNowDue)
                 {
                     lBytesAvailable = this.Available;
                     if (lBytesAvailable >= 1)
@@ -334,7 +334,7 @@ namespace LanleRen
                 }
                 if (lBytesAvailable != -1)
                 {
-                    lCreditSoFar += lBytesAvailable;
+                    lTotalBytesRead += lBytesAvailable;
                     objResult.AddData(arrBytes, lBytesAvailable);
 
                     if (objResult.PacketComplete)
@@ -367,7 +367,7 @@ namespace LanleRen
             /// iField is 1-based; a field number out of range gives an empty string rather than an
             /// error.
             /// </summary>
-            public String get_ReplyString(int iField)
+            public String ReplyString(int iField)
             {
                 // Get a field from the reply, fields are separated by <EOT>
 
@@ -390,21 +390,21 @@ namespace LanleRen
             /// <summary>
             /// A missing or non-numeric field gives 0.
             /// </summary>
-            public double get_ReplyDouble(int iField)
+            public double ReplyDouble(int iField)
             {
                 // Get a numeric field from the reply, fields are separated by <EOT>
 
-                double lData = 0;
+                double dData = 0;
                 try
                 {
-                    lData = Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(get_ReplyString(iField));
+                    dData = Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(ReplyString(iField));
                 }
                 catch (Exception)
                 {
-                    lData = 0.0;
+                    dData = 0.0;
                 }
 
-                return lData;
+                return dData;
             }
 
             public string Data

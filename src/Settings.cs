@@ -45,7 +45,7 @@ namespace LanleRen
                 public long m_lRevenueCentre;
                 public long m_lSeatingArea;
                 public int m_iPosLocation;
-                public string m_szWorksationID;
+                public string m_szWorkstationID;
             }
 
             private class ServingTimeRec
@@ -479,7 +479,7 @@ namespace LanleRen
                                                 }
                                             case "ecrno":
                                                 {
-                                                    objRevenueRec.m_szWorksationID = Utilities.StringtoString(objAttri.InnerText);
+                                                    objRevenueRec.m_szWorkstationID = Utilities.StringtoString(objAttri.InnerText);
                                                     break;
                                                 }
                                         }
@@ -505,11 +505,11 @@ namespace LanleRen
                                             m_arrPosLocationRevenueCentres.Add(objRevenueRec.m_iPosLocation, objRevenueRec);
                                         }
 
-                                        if (objRevenueRec.m_szWorksationID != null && objRevenueRec.m_szWorksationID.Length > 0)
+                                        if (objRevenueRec.m_szWorkstationID != null && objRevenueRec.m_szWorkstationID.Length > 0)
                                         {
-                                            if (m_arrEcrRevenueCentres.ContainsKey(objRevenueRec.m_szWorksationID))
-                                                m_arrEcrRevenueCentres.Remove(objRevenueRec.m_szWorksationID);
-                                            m_arrEcrRevenueCentres.Add(objRevenueRec.m_szWorksationID, objRevenueRec);
+                                            if (m_arrEcrRevenueCentres.ContainsKey(objRevenueRec.m_szWorkstationID))
+                                                m_arrEcrRevenueCentres.Remove(objRevenueRec.m_szWorkstationID);
+                                            m_arrEcrRevenueCentres.Add(objRevenueRec.m_szWorkstationID, objRevenueRec);
                                         }
                                     }
                                 }

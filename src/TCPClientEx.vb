@@ -484,9 +484,9 @@ Public Class TCPClientEx
                     If m_objTCPClient.Client.Connected Then
                         ' Poll waits 1000 microseconds (1 ms). Readable with nothing available
                         ' means the peer has closed the connection.
-                        Dim pOll As Boolean = m_objTCPClient.Client.Poll(1000, SelectMode.SelectRead)
+                        Dim bPoll As Boolean = m_objTCPClient.Client.Poll(1000, SelectMode.SelectRead)
                         Dim bNoneAvailable As Boolean = (m_objTCPClient.Client.Available = 0)
-                        If pOll = True AndAlso bNoneAvailable = True Then
+                        If bPoll = True AndAlso bNoneAvailable = True Then
                             bConnected = False
                         Else
                             bConnected = True

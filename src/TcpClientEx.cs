@@ -250,7 +250,7 @@ namespace LanleRen
                 m_iEndMarker = iEndMarker;
             }
 
-            public string get_ReplyString(int iField)
+            public string ReplyString(int iField)
             {
                 string szReply = string.Empty;
                 string[] arrReply = Data.Split((char)4);
@@ -263,12 +263,12 @@ namespace LanleRen
                 return szReply;
             }
 
-            public double get_ReplyDouble(int iField)
+            public double ReplyDouble(int iField)
             {
                 double dReply = 0.0;
                 try
                 {
-                    dReply = Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(get_ReplyString(iField));
+                    dReply = Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(ReplyString(iField));
                 }
                 catch
                 {
@@ -388,7 +388,7 @@ namespace LanleRen
 
             int iAvail = 0;
             var objTimer = new WaitTimer(0);
-            long lTimeRead = 0L;
+            long lTotalBytesRead = 0L;
             var arrBytes = new byte[1];
 
             while (true)
@@ -449,7 +449,7 @@ namespace LanleRen
 
                 if (iAvail > 0)
                 {
-                    lTimeRead += iAvail;
+                    lTotalBytesRead += iAvail;
                     objPacketResult.AddData(arrBytes, iAvail);
                     if (objPacketResult.PacketComplete)
                         break;
@@ -473,9 +473,9 @@ namespace LanleRen
                     {
                         if (m_objTCPClient.Client.Connected == true)
                         {
-                            var bPart1 = m_objTCPClient.Client.Poll(1000, SelectMode.SelectRead);
-                            var bPart2 = (m_objTCPClient.Client.Available == 0);
-                            if (bPart1 && bPart2)
+                            var bReadable = m_objTCPClient.Client.Poll(1000, SelectMode.SelectRead);
+                            var bNoneAvailable = (m_objTCPClient.Client.Available == 0);
+                            if (bReadable && bNoneAvailable)
                                 bConnected = false;
                             else
                                 bConnected = true;

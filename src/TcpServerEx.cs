@@ -251,12 +251,12 @@ namespace LanleRen
                     {
                         TcpClientEx objNewClient = new TcpClientEx(objClient);
 
-                        TCPServerEventArgs lArgs = new TCPServerEventArgs(Thread.CurrentThread.ManagedThreadId, objNewClient.IPAddress, "Connected", false, null, false, m_iPort);
+                        TCPServerEventArgs objArgs = new TCPServerEventArgs(Thread.CurrentThread.ManagedThreadId, objNewClient.IPAddress, "Connected", false, null, false, m_iPort);
                         // A handler's fault must not end this thread, or no other client is accepted.
                         try
                         {
                             if (OnConnect != null)
-                                OnConnect(this, lArgs);
+                                OnConnect(this, objArgs);
                         }
                         catch (Exception)
                         {

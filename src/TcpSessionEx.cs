@@ -67,7 +67,7 @@ namespace LanleRen
             m_iStartMarker = iStartMarker;
 
 
-            m_objDoWorkThread = new Thread(DoWork2);
+            m_objDoWorkThread = new Thread(DoWork);
             m_objDoWorkThread.Name = "TCPSession Start";
             try
             {
@@ -115,7 +115,7 @@ namespace LanleRen
             }
         }
 
-        private void DoWork2()
+        private void DoWork()
         {
             m_lThreadID = Thread.CurrentThread.ManagedThreadId;
 
@@ -144,7 +144,7 @@ namespace LanleRen
                 ClientPacket objClientPacket = GetClientPacket(60, m_iEndMarker, m_iStartMarker);
                 if (objClientPacket.PacketComplete)
                 {
-                    TcpServerEx.TCPServerEventArgs lArgs = new TcpServerEx.TCPServerEventArgs(m_lThreadID, ClientIP, objClientPacket.DataString, false, objClientPacket.m_arrBytes, true, PortNo);
+                    TcpServerEx.TCPServerEventArgs objArgs = new TcpServerEx.TCPServerEventArgs(m_lThreadID, ClientIP, objClientPacket.DataString, false, objClientPacket.m_arrBytes, true, PortNo);
                     if (objClientPacket.DataString == "DISCONNECT")
                     {
                         bFinish = true;
@@ -152,11 +152,11 @@ namespace LanleRen
                     else
                     {
                         if (OnPacketsRecieved != null)
-                            OnPacketsRecieved(this, lArgs);
+                            OnPacketsRecieved(this, objArgs);
 
-                        if (lArgs.ReplyData.Length > 0)
+                        if (objArgs.ReplyData.Length > 0)
                         {
-                            SendReply(lArgs.ReplyData);
+                            SendReply(objArgs.ReplyData);
                         }
                     }
                 }
@@ -179,9 +179,9 @@ namespace LanleRen
         {
             if (m_objClient != null)
             {
-                TcpServerEx.TCPServerEventArgs lArgs = new TcpServerEx.TCPServerEventArgs(m_lThreadID, ClientIP, "Disconnect", false, null, true, m_lClientPortNo);
+                TcpServerEx.TCPServerEventArgs objArgs = new TcpServerEx.TCPServerEventArgs(m_lThreadID, ClientIP, "Disconnect", false, null, true, m_lClientPortNo);
                 if (OnDisconnect != null)
-                    OnDisconnect(this, lArgs);
+                    OnDisconnect(this, objArgs);
 
                 try
                 {
@@ -245,7 +245,7 @@ namespace LanleRen
 
             int iAvail = 0;
             var objTimer = new WaitTimer(0);
-            long lTimeRead = 0L;
+            long lTotalBytesRead = 0L;
             byte[] arrBytes = new byte[1025];
 
             objPacket.DataString = string.Empty;
@@ -301,7 +301,7 @@ namespace LanleRen
                 if (iAvail < 1)
                 {
                     if (Status != null)
-                        Status(this, new TcpServerEx.TCPServerEventArgs(m_lThreadID, ClientIP, "Failed To Get Bytes - TimeOut In GetClientPacket Total Bytes Read = " + lTimeRead.ToString(), true, null, true, PortNo));
+                        Status(this, new TcpServerEx.TCPServerEventArgs(m_lThreadID, ClientIP, "Failed To Get Bytes - TimeOut In GetClientPacket Total Bytes Read = " + lTotalBytesRead.ToString(), true, null, true, PortNo));
                     return objPacket;
                 }
 
@@ -321,7 +321,7 @@ namespace LanleRen
                 if (iAvail != -1)
                 {
                     LogType.Log(m_szAppPath, LogType.eLogType.eLanleRen, "GetClientPacket Got " + iAvail.ToString() + " Bytes");
-                    lTimeRead += iAvail;
+                    lTotalBytesRead += iAvail;
                     objPacket.AddData(arrBytes, iAvail);
                     if (objPacket.PacketComplete)
                     {
