@@ -132,11 +132,11 @@ namespace LanleRen
             if (arrMain != null)
             {
                 lSize = arrMain.Length;
-                System.Array.Resize(ref arrMain, (int)(lSize + lBytesToAdd - 1 + 1));
+                System.Array.Resize(ref arrMain, (int)(lSize + lBytesToAdd));
             }
             else
             {
-                arrMain = new byte[((int)(lBytesToAdd - 1 + 1))];
+                arrMain = new byte[(int)lBytesToAdd];
             }
             System.Array.Copy(arrToAdd, 0, arrMain, lSize, lBytesToAdd);
         }

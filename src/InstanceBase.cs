@@ -51,7 +51,7 @@ namespace LanleRen {
             public eCommsType m_eCommsType { get; set; }
 
             //---------
-            private string m_szAddress { get; set; } = string.Empty;
+            private string m_szAddress = string.Empty;
             public string IPAddress {
                 // Null is stored as given but always read back as an empty string, so handlers
                 // never need a null check.
@@ -76,22 +76,22 @@ namespace LanleRen {
         public class DataEventArgs : EventArgs {
             //---------
             public byte[] m_arrBytes { get; set; }
-            private bool m_bError{ get; set; }
+            private bool m_bError;
             public bool IsError {
                 get { return m_bError; }
                 set { m_bError = value; }
             }
-            private long m_lThreadID { get; set; }
+            private long m_lThreadID;
             public long ThreadID {
                 get { return m_lThreadID; }
                 set { m_lThreadID = value; }
             }
-            private string m_szReplyData { get; set; } = string.Empty;
+            private string m_szReplyData = string.Empty;
             public string ReplyData {
                 get { return m_szReplyData == null ? string.Empty : m_szReplyData; }
                 set { m_szReplyData = value; }
             }
-            private string m_szMessage { get; set; } = string.Empty;
+            private string m_szMessage = string.Empty;
             public string Message {
                 get { return m_szMessage == null ? string.Empty : m_szMessage; }
                 set { m_szMessage = value; }
@@ -122,12 +122,12 @@ namespace LanleRen {
             public bool m_bError { get; set; }
             public bool m_bSendDataError { get; set; }
 
-            private string m_szError { get; set; } = string.Empty;
+            private string m_szError = string.Empty;
             public string ErrorString {
                 get { return m_szError == null ? string.Empty : m_szError; }
                 set { m_szError = value; }
             }
-            private string m_szData { get; set; } = string.Empty;
+            private string m_szData = string.Empty;
             public string DataString {
                 get { return m_szData == null ? string.Empty : m_szData; }
                 set { m_szData = value; }
@@ -590,7 +590,7 @@ namespace LanleRen {
 
         //---------------------------------------------------------------------------------------------
         public bool SerialPortOpen {
-            get { return (m_objSerialPort != null && m_objSerialPort.IsOpen) ? true : false; }
+            get { return m_objSerialPort != null && m_objSerialPort.IsOpen; }
         }
 
 

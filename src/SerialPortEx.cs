@@ -3,7 +3,6 @@ using System.IO.Ports;
 using System.Linq;
 using System.Text;
 using System.Threading;
-using LanleRen;
 
 namespace LanleRen
 {
@@ -174,9 +173,7 @@ namespace LanleRen
         /// </summary>
         public bool SendReply(string szData)
         {
-            byte[] arrBytesToSend = new byte[] {};
-
-            arrBytesToSend = ConvertStringToByteArray(szData);
+            byte[] arrBytesToSend = ConvertStringToByteArray(szData);
 
             try
             {
@@ -200,10 +197,10 @@ namespace LanleRen
             if (arrMain != null)
             {
                 lMainCurrentLength = arrMain.Length;
-                Array.Resize(ref arrMain, (int)(lMainCurrentLength + lBytesToAdd - 1 + 1));
+                Array.Resize(ref arrMain, (int)(lMainCurrentLength + lBytesToAdd));
             }
             else
-                arrMain = new byte[(int)(lBytesToAdd - 1 + 1)];
+                arrMain = new byte[(int)lBytesToAdd];
 
             Array.Copy(arrToAdd, 0, arrMain, lMainCurrentLength, lBytesToAdd);
         }
@@ -213,7 +210,6 @@ namespace LanleRen
         /// </summary>
         public new void Close()
         {
-            long lThreadID = Thread.CurrentThread.ManagedThreadId;
             if (m_bOpen)
             {
                 LogType.Log(m_szAppPath, LogType.eLogType.eLanleRen, "SerialPort Close: " + m_szFromProc + " ID: " + m_lConstructorThreadID);
@@ -454,10 +450,10 @@ namespace LanleRen
                 if (arrMain != null)
                 {
                     lMainCurrentLength = arrMain.Length;
-                    Array.Resize(ref arrMain, (int)(lMainCurrentLength + lBytesToAdd - 1 + 1));
+                    Array.Resize(ref arrMain, (int)(lMainCurrentLength + lBytesToAdd));
                 }
                 else
-                    arrMain = new byte[(int)(lBytesToAdd - 1 + 1)];
+                    arrMain = new byte[(int)lBytesToAdd];
 
                 Array.Copy(arrToAdd, 0, arrMain, lMainCurrentLength, lBytesToAdd);
             }
@@ -483,7 +479,6 @@ namespace LanleRen
             LogType.Log(m_szAppPath, LogType.eLogType.eLanleRen, "Dispose SerialPort: " + m_szFromProc + " ID: " + m_lConstructorThreadID);
             
             base.Dispose(disposing);
-            long lThreadID = Thread.CurrentThread.ManagedThreadId;
             m_bDisp = true;
         }
         

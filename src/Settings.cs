@@ -370,7 +370,7 @@ namespace LanleRen
 
                 foreach (XmlNode objSubnode in objNode.ChildNodes)
                 {
-                    switch ((objSubnode.Name.ToLowerInvariant() ?? ""))
+                    switch (objSubnode.Name.ToLowerInvariant())
                     {
                         case "type":
                             {
@@ -460,7 +460,7 @@ namespace LanleRen
 
                                     foreach (XmlAttribute objAttri in objSubnode.Attributes)
                                     {
-                                        switch (objAttri.Name.ToLowerInvariant() ?? "")
+                                        switch (objAttri.Name.ToLowerInvariant())
                                         {
                                             case "revenuecentre":
                                                 {
@@ -525,7 +525,7 @@ namespace LanleRen
                                     objRoomRec = new RoomRec();
                                     foreach (XmlAttribute objAttri in objSubnode.Attributes)
                                     {
-                                        switch (objAttri.Name.ToLowerInvariant() ?? "")
+                                        switch (objAttri.Name.ToLowerInvariant())
                                         {
                                             case "id":
                                                 {
@@ -562,7 +562,7 @@ namespace LanleRen
 
                                     foreach (XmlAttribute objAttri in objSubnode.Attributes)
                                     {
-                                        switch (objAttri.Name.ToLowerInvariant() ?? "")
+                                        switch (objAttri.Name.ToLowerInvariant())
                                         {
                                             case "id":
                                                 {

@@ -306,7 +306,7 @@ namespace LanleRen
                         {
                             if (m_iStartMarkerPos == -1)
                             {
-                                for (int x = 0, loopTo = m_arrBytes.Length - 1; x <= loopTo; x++)
+                                for (int x = 0; x < m_arrBytes.Length; x++)
                                 {
                                     if (m_arrBytes[x] == m_iStartMarker)
                                     {
@@ -325,7 +325,7 @@ namespace LanleRen
                         {
                             if (m_iEndMarkerPos == -1)
                             {
-                                for (int x = 0, loopTo1 = m_arrBytes.Length - 1; x <= loopTo1; x++)
+                                for (int x = 0; x < m_arrBytes.Length; x++)
                                 {
                                     if (m_arrBytes[x] == m_iEndMarker)
                                     {
@@ -344,9 +344,9 @@ namespace LanleRen
                         {
                             if (m_iEndMarkerPos > 0)
                             {
-                                int lNumBytes = m_iEndMarkerPos - 1 - (m_iStartMarkerPos + 1);
-                                var arrData = new byte[lNumBytes + 1];
-                                Array.Copy(m_arrBytes, m_iStartMarkerPos + 1, arrData, 0, lNumBytes + 1);
+                                int iNumBytes = m_iEndMarkerPos - m_iStartMarkerPos - 1;
+                                var arrData = new byte[iNumBytes];
+                                Array.Copy(m_arrBytes, m_iStartMarkerPos + 1, arrData, 0, iNumBytes);
                                 m_szData = Utilities.ConvertByteArrayToString(arrData);
                                 return true;
 
@@ -369,11 +369,11 @@ namespace LanleRen
                 if (arrMain != null)
                 {
                     lOldSize = arrMain.Length;
-                    Array.Resize(ref arrMain, (int)(lOldSize + lBytesToAdd - 1L + 1L));
+                    Array.Resize(ref arrMain, (int)(lOldSize + lBytesToAdd));
                 }
                 else
                 {
-                    arrMain = new byte[(int)(lBytesToAdd - 1L + 1L)];
+                    arrMain = new byte[(int)lBytesToAdd];
                 }
 
                 Array.Copy(arrToAdd, 0L, arrMain, lOldSize, lBytesToAdd);
@@ -528,7 +528,7 @@ namespace LanleRen
 
         private static byte[] ConvertStringToByteArray(string stringToConvert)
         {
-            return (Encoding.Default.GetBytes(stringToConvert));
+            return Encoding.Default.GetBytes(stringToConvert);
 
         }
 
@@ -571,11 +571,8 @@ namespace LanleRen
 
         public GetPacketResult SendAndGetReply(string szData, int iTimeout, byte iStartMarker, byte iEndMarker)
         {
-            GetPacketResult objPacketResult;
             Send(szData);
-
-            objPacketResult = GetPacket(iTimeout, iStartMarker, iEndMarker);
-            return objPacketResult;
+            return GetPacket(iTimeout, iStartMarker, iEndMarker);
         }
 
         private int m_iReceiveTimeout = 30; // Seconds

@@ -214,7 +214,7 @@ namespace LanleRen
 
         public static byte[] ConvertStringToByteArray(string stringToConvert)
         {
-            return (Encoding.Default.GetBytes(stringToConvert));
+            return Encoding.Default.GetBytes(stringToConvert);
 
         }
 
