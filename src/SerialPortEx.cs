@@ -370,7 +370,7 @@ namespace LanleRen
                 string szData = string.Empty;
                 string[] arrFields;
 
-                arrFields = Data.Split('\x04');
+                arrFields = Data.Split((char)InstanceBase.EOT);
 
                 try
                 {

@@ -253,7 +253,7 @@ namespace LanleRen
             public string ReplyString(int iField)
             {
                 string szReply = string.Empty;
-                string[] arrReply = Data.Split((char)4);
+                string[] arrReply = Data.Split((char)InstanceBase.EOT);
 
                 try
                 {

@@ -58,7 +58,7 @@ namespace LanleRen
         private long m_lClientPortNo;
         private byte m_iEndMarker;
         private byte m_iStartMarker;
-        const char FIELD_SEP = (char)4;
+        const char FIELD_SEP = (char)InstanceBase.EOT;
 
 
         public bool Start(byte iEndMarker, byte iStartMarker)
