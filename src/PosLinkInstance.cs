@@ -15,7 +15,7 @@ namespace LanleRen
     public class PosLinkInstance : InstanceBase
 	{
 		
-		#region Memebers
+		#region Members
 
 		Thread m_objThread = null;
 
@@ -474,7 +474,7 @@ namespace LanleRen
             }
 
 
-            #region PosLinkProtocol-PosLinkMessage.DecodeXML
+            #region DecodeXML
 
             /// <summary>
             /// Method which decodes a data string into the current struct

@@ -215,7 +215,7 @@ namespace LanleRen
                 return 0;
             }
 
-            #region "COmmvars"
+            #region "CommVars"
 
             public bool DTREnable
             {
