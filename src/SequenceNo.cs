@@ -14,7 +14,7 @@ namespace LanleRen
         /// Returns the current number and stores the next one. For example, a file holding 41
         /// returns 41 and writes 42. The lock covers callers in this process only.
         /// </summary>
-        public static object NextNo(string szAppPath)
+        public static int NextNo(string szAppPath)
         {
             int iNextNo = 0;
 

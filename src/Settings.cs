@@ -161,7 +161,7 @@ namespace LanleRen
             /// Returns a new list of the room records whose site matches szSiteID, with null
             /// treated as empty, keyed by room number and site.
             /// </summary>
-            public object GetRooms(string szSiteID)
+            public SortedList GetRooms(string szSiteID)
             {
                 SortedList arrRoomNos = new SortedList();
 
