@@ -155,15 +155,13 @@ namespace LanleRen
             m_szAppPath = szAppPath;
 
 
-            // A start on another port needs a listener of its own; the old one is stopped first.
+            // The listener in use is stopped first, so a start on another port can replace it.
+            StopServer();
             if (m_Listener == null || ((IPEndPoint)m_Listener.LocalEndpoint).Port != m_iPort)
             {
-                if (m_Listener != null)
-                    StopServer();
                 m_Listener = new TcpListener(IPAddress.Any, m_iPort);
             }
 
-            StopServer();
             TcpSessionEx.AbortSessions = false;
 
             int lThreadID = Thread.CurrentThread.ManagedThreadId;
