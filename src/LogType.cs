@@ -40,8 +40,8 @@ namespace LanleRen {
         
         //-----------------------------------------------------------------------
         public static void ClearOldLogFiles(string szAppPath) {
-            // Deletes this log's files matching "*LanleRen.Log". The 40 is passed to
-            // Utilities.DeleteFilesFromFolder, whose meaning is set there.
+            // Deletes this log's files matching "*LanleRen.Log" that were last written more than
+            // 40 days ago.
             Utilities.CreateFolder(szAppPath + "LogFiles");
             InitLogFiles();
 

@@ -249,8 +249,7 @@ namespace LanleRen
         {
             try
             {
-                int len = Read(bytes, 0, bytes.Length);
-                return len;
+                return Read(bytes, 0, bytes.Length);
             }
             catch(Exception)
             {
@@ -271,7 +270,7 @@ namespace LanleRen
             WaitTimer objTimer = new WaitTimer(0);
             long lTotalBytesRead = 0;
 
-            byte[] arrBytes = new byte[1024 + 1];
+            byte[] arrBytes = new byte[1025];
             objResult.m_szData = string.Empty;
 
             while (true)
@@ -562,10 +561,7 @@ namespace LanleRen
             {
                 get
                 {
-                    if (m_szMessage == null)
-                        return null;
-                    else
-                        return m_szMessage;
+                    return m_szMessage;
                 }
             }
 

@@ -575,7 +575,7 @@ namespace LanleRen
             return GetPacket(iTimeout, iStartMarker, iEndMarker);
         }
 
-        private int m_iReceiveTimeout = 30; // Seconds
+        private int m_iReceiveTimeout = 30; // Milliseconds
 
         public int ReceiveTimeOut
         {

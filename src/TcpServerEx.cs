@@ -94,10 +94,7 @@ namespace LanleRen
             {
                 get
                 {
-                    if (m_szMessage == null)
-                        return null;
-                    else
-                        return m_szMessage;
+                    return m_szMessage;
                 }
             }
             public TCPServerEventArgs(long lThreadID, string szClientIP, string szMessage, bool bError, byte[] arrBytesRecieved, bool bWasConnected, long lPortNo)

@@ -210,7 +210,7 @@ namespace LanleRen
             if (!bResult)
             {
                 if (Status != null)
-                    Status(this, new TcpServerEx.TCPServerEventArgs(m_lThreadID, ClientIP, "FAILED TO SEND " + (szData.Length).ToString() + " Bytes", true, null, true, PortNo));
+                    Status(this, new TcpServerEx.TCPServerEventArgs(m_lThreadID, ClientIP, "FAILED TO SEND " + szData.Length.ToString() + " Bytes", true, null, true, PortNo));
             }
             return bResult;
         }
