@@ -29,15 +29,12 @@ namespace LanleRen
                     StreamReader objStreamReader = Utilities.OpenFileStreamReader(szFilename);
                     if (objStreamReader != null)
                     {
-                        string szData = objStreamReader.ReadLine() ?? string.Empty;
-                        if (szData != null)
+                        string szData = objStreamReader.ReadLine();
+                        iNextNo = Utilities.StringToInt(szData);
+                        // Zero, a negative number, bad text or an empty file restarts at 1.
+                        if (iNextNo < 1)
                         {
-                            iNextNo = Utilities.StringToInt(szData);
-                            // Zero, a negative number, bad text or an empty file restarts at 1.
-                            if (iNextNo < 1)
-                            {
-                                iNextNo = 1;
-                            }
+                            iNextNo = 1;
                         }
 
                         Utilities.CloseStreamReader(ref objStreamReader);

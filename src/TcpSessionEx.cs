@@ -248,7 +248,6 @@ namespace LanleRen
             long lTotalBytesRead = 0L;
             byte[] arrBytes = new byte[1025];
 
-            objPacket.DataString = string.Empty;
             objPacket.Reset();
             if (objPacket.PacketComplete)
                 return objPacket;
