@@ -59,8 +59,7 @@ namespace LanleRen
                             iNextNo = 0;
                         }
 
-                        int iData = iNextNo + 1;
-                        objStreamWriter.WriteLine(iData);
+                        objStreamWriter.WriteLine(iNextNo + 1);
 
                         Utilities.CloseStreamWriter(ref objStreamWriter);
                     }

@@ -141,8 +141,8 @@ namespace LanleRen
                     break;
             }
 
-            ConnectEventArgs objEventArgsNew = new ConnectEventArgs();
-            OnDisconnect?.Invoke(this, objEventArgsNew);
+            ConnectEventArgs objDisconnectArgs = new ConnectEventArgs();
+            OnDisconnect?.Invoke(this, objDisconnectArgs);
         }
 
         /// <summary>

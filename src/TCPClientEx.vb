@@ -346,7 +346,7 @@ Public Class TCPClientEx
                 Dim szSplit() As String
                 ' Fields are separated by Chr(4) and iField is 1-based. With Data "A" & Chr(4) &
                 ' "B", field 2 is "B". Field 0 or a field past the end gives an empty string.
-                szSplit = Me.Data.Split(Chr(4))
+                szSplit = Me.Data.Split(Chr(InstanceBase.EOT))
                 Try
                     szReply = szSplit(iField - 1)
                 Catch ex As Exception
