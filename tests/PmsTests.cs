@@ -8,7 +8,9 @@ using Xunit;
 namespace LanleRen.Tests
 {
     /// <summary>
-    /// A terminal over TCP and the test in the PMS's place, with the program between them.
+    /// A terminal over TCP and the test in the PMS's place, with the program between them. The
+    /// tests' ports lie below Linux's ephemeral range, so no connect takes one as its own source
+    /// port and so reaches itself while nothing listens yet.
     /// </summary>
     public class PmsTests
     {
@@ -28,11 +30,11 @@ namespace LanleRen.Tests
         [Fact]
         public void InquiryComesBackWithThePmsPostList()
         {
-            using (FakePms objPms = new FakePms(47111))
-            using (ProgramRun objRun = new ProgramRun(SettingsXml(47101, 47111)))
+            using (FakePms objPms = new FakePms(27111))
+            using (ProgramRun objRun = new ProgramRun(SettingsXml(27101, 27111)))
             {
                 NetworkStream objPmsLink = objPms.WaitForLink();
-                using (TcpClient objTerminal = ProgramRun.ConnectTerminal(47101))
+                using (TcpClient objTerminal = ProgramRun.ConnectTerminal(27101))
                 {
                     ProgramRun.Send(objTerminal.GetStream(), "ENQ|<RoomData><Command>PostInquiry</Command><Guid>g1</Guid><SiteID>0001</SiteID>" +
                         "<InquiryInformation>101</InquiryInformation><SeatingArea>5</SeatingArea><RevenueCenter>9</RevenueCenter></RoomData>", EOT);
@@ -52,12 +54,12 @@ namespace LanleRen.Tests
         [Fact]
         public void PostingReachesThePmsWithTotalsAndSettings()
         {
-            using (FakePms objPms = new FakePms(47112))
-            using (ProgramRun objRun = new ProgramRun(SettingsXml(47102, 47112)))
+            using (FakePms objPms = new FakePms(27112))
+            using (ProgramRun objRun = new ProgramRun(SettingsXml(27102, 27112)))
             {
                 File.WriteAllText(Path.Combine(objRun.m_szFolder, "NextNo.txt"), "41");
                 NetworkStream objPmsLink = objPms.WaitForLink();
-                using (TcpClient objTerminal = ProgramRun.ConnectTerminal(47102))
+                using (TcpClient objTerminal = ProgramRun.ConnectTerminal(27102))
                 {
                     ProgramRun.Send(objTerminal.GetStream(), "ENQ|<RoomData><Command>PostRequest</Command><Guid>g2</Guid><SiteID>0001</SiteID>" +
                         "<RoomNumber>101</RoomNumber><LastName>Smith \"Jr\"</LastName><SeatingArea>3</SeatingArea><RevenueCenter>9</RevenueCenter><ServingTime>8</ServingTime>" +
@@ -88,8 +90,8 @@ namespace LanleRen.Tests
         [Fact]
         public void FaultsComeBackAsErrorItems()
         {
-            using (ProgramRun objRun = new ProgramRun(SettingsXml(47104, 47114)))
-            using (TcpClient objTerminal = ProgramRun.ConnectTerminal(47104))
+            using (ProgramRun objRun = new ProgramRun(SettingsXml(27104, 27114)))
+            using (TcpClient objTerminal = ProgramRun.ConnectTerminal(27104))
             {
                 Stream objStream = objTerminal.GetStream();
 
@@ -104,7 +106,7 @@ namespace LanleRen.Tests
                 Assert.Contains("<Guid>g5</Guid>", ProgramRun.ReadPacket(objStream, EOT));
                 Assert.Contains("<Guid>g6</Guid>", ProgramRun.ReadPacket(objStream, EOT));
 
-                // No PMS listens on 47114.
+                // No PMS listens on 27114.
                 string szReply = ProgramRun.Exchange(objStream, "ENQ|<RoomData><Command>PostInquiry</Command><Guid>g4</Guid><SiteID>0001</SiteID></RoomData>");
                 Assert.StartsWith("<RoomDataResponse><Error>", szReply);
                 Assert.EndsWith("</Error><Guid>g4</Guid><Command>PostInquiry</Command></RoomDataResponse>", szReply);
@@ -115,15 +117,15 @@ namespace LanleRen.Tests
         [Fact]
         public void RestartedPmsIsReconnected()
         {
-            using (ProgramRun objRun = new ProgramRun(SettingsXml(47103, 47113)))
+            using (ProgramRun objRun = new ProgramRun(SettingsXml(27103, 27113)))
             {
-                using (FakePms objPms = new FakePms(47113))
+                using (FakePms objPms = new FakePms(27113))
                 {
                     objPms.WaitForLink();
                 }
 
-                using (FakePms objPms = new FakePms(47113))
-                using (TcpClient objTerminal = ProgramRun.ConnectTerminal(47103))
+                using (FakePms objPms = new FakePms(27113))
+                using (TcpClient objTerminal = ProgramRun.ConnectTerminal(27103))
                 {
                     NetworkStream objPmsLink = objPms.WaitForLink();
                     ProgramRun.Send(objTerminal.GetStream(), "ENQ|<RoomData><Command>PostInquiry</Command><Guid>g5</Guid><SiteID>0001</SiteID></RoomData>", EOT);

@@ -218,12 +218,12 @@ namespace LanleRen.Tests
         public void ServerStartedAgainListensOnTheNewPort()
         {
             TcpServerEx objServer = new TcpServerEx();
-            Assert.True(objServer.StartServer(47121, string.Empty, 4, 2));
+            Assert.True(objServer.StartServer(27121, string.Empty, 4, 2));
             objServer.StopServer();
-            Assert.True(objServer.StartServer(47122, string.Empty, 4, 2));
+            Assert.True(objServer.StartServer(27122, string.Empty, 4, 2));
             try
             {
-                using (TcpClient objClient = new TcpClient("127.0.0.1", 47122))
+                using (TcpClient objClient = new TcpClient("127.0.0.1", 27122))
                 {
                 }
             }
@@ -239,11 +239,11 @@ namespace LanleRen.Tests
             TcpServerEx objServer = new TcpServerEx();
             int iConnects = 0;
             objServer.OnConnect += (objSender, e) => { if (Interlocked.Increment(ref iConnects) == 1) throw new InvalidOperationException(); };
-            Assert.True(objServer.StartServer(47123, string.Empty, 4, 2));
+            Assert.True(objServer.StartServer(27123, string.Empty, 4, 2));
             try
             {
-                using (TcpClient objFirst = new TcpClient("127.0.0.1", 47123))
-                using (TcpClient objSecond = new TcpClient("127.0.0.1", 47123))
+                using (TcpClient objFirst = new TcpClient("127.0.0.1", 27123))
+                using (TcpClient objSecond = new TcpClient("127.0.0.1", 27123))
                 {
                     Assert.True(ProgramRun.WaitFor(() => iConnects == 2, 5));
                 }
@@ -259,7 +259,7 @@ namespace LanleRen.Tests
         {
             TcpClientEx objClient = new TcpClientEx();
             objClient.Close();
-            Assert.True(objClient.Connect("127.0.0.1", 47124).m_bError);
+            Assert.True(objClient.Connect("127.0.0.1", 27124).m_bError);
         }
     }
 

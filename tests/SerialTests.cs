@@ -16,13 +16,13 @@ namespace LanleRen.Tests
     {
         private const string m_szSettings = "<Settings><Instance><Type>POSLINK</Type><CommsType>1</CommsType><PortNo>1</PortNo><PortBaud>9600</PortBaud>" +
             "<Parity>0</Parity><StopBits>1</StopBits><DataBits>8</DataBits><DTREnable>true</DTREnable><RTSEnable>true</RTSEnable></Instance>" +
-            "<Instance><Type>ORACLE</Type><CommsType>2</CommsType><PortNo>47115</PortNo><IPAddress>127.0.0.1</IPAddress><SiteID>0001</SiteID></Instance></Settings>";
+            "<Instance><Type>ORACLE</Type><CommsType>2</CommsType><PortNo>27115</PortNo><IPAddress>127.0.0.1</IPAddress><SiteID>0001</SiteID></Instance></Settings>";
 
         //-----------------------------------------------------------------------
         [Fact]
         public async Task SerialTerminalGetsTheRoomDataResponse()
         {
-            using (FakePms objPms = new FakePms(47115))
+            using (FakePms objPms = new FakePms(27115))
             using (ProgramRun objRun = new ProgramRun(m_szSettings, true))
             {
                 NetworkStream objPmsLink = objPms.WaitForLink();
@@ -45,7 +45,7 @@ namespace LanleRen.Tests
         [Fact]
         public void ClosingTheWindowEndsTheProgramWhileTheSerialLinkIsOpen()
         {
-            using (FakePms objPms = new FakePms(47115))
+            using (FakePms objPms = new FakePms(27115))
             using (ProgramRun objRun = new ProgramRun(m_szSettings, true))
             {
                 NetworkStream objPmsLink = objPms.WaitForLink();
